@@ -6,8 +6,8 @@ Module 获取进程详细信息
         Public th32ProcessID As Integer ' 拥有这个模块的进程的ID
         Public GlblcntUsage As Integer ' 这个模块在全部范围内的使用计数
         Public ProccntUsage As Integer ' 这个模块在相关的进程内的使用计数
-        Public modBaseAddr As Long ' 模块在拥有这个模块的进程的地址空间中的基地址
-        Public modBaseSize As Long ' 这个模块占据的内存的字节数
+        Public modBaseAddr As IntPtr ' 模块在拥有这个模块的进程的地址空间中的基地址
+        Public modBaseSize As Integer ' 这个模块占据的内存的字节数
         Public hModule As IntPtr ' 拥有这个模块的进程中的这个模块的句柄
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=256)> Public szModule As String ' 模块名
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=260)> Public szExePath As String ' 模块路径 

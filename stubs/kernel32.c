@@ -10,10 +10,11 @@
 #include <string.h>
 #include <unistd.h>
 
-/* The VB Structure MODULEENTRY32 as .NET marshals it (Ansi): 568 bytes on 64-bit. */
+/* Windows' MODULEENTRY32 (Ansi), as the VB Structure declares it: 568 bytes on 64-bit. */
 typedef struct {
     int32_t dwSize, th32ModuleID, th32ProcessID, GlblcntUsage, ProccntUsage;
-    int64_t modBaseAddr, modBaseSize;
+    uint8_t *modBaseAddr;
+    uint32_t modBaseSize;
     void *hModule;
     char szModule[256], szExePath[260];
 } MODULEENTRY32;
@@ -74,7 +75,7 @@ static int32_t fill(int32_t h, MODULEENTRY32 *e, int first) {
     if (s->next == s->count) return 0;
     module *m = &s->mods[s->next++];
     e->th32ProcessID = s->pid;
-    e->modBaseAddr = m->lo;
+    e->modBaseAddr = (uint8_t *)m->lo;
     e->modBaseSize = m->hi - m->lo;
     e->hModule = (void *)m->lo;
     snprintf(e->szModule, sizeof e->szModule, "%s", strrchr(m->path, '/') + 1);
