@@ -1,5 +1,5 @@
 /* Stand-in for Windows' kernel32 on Linux. It holds only the Toolhelp calls that
-   src/________.vb makes: CreateToolhelp32Snapshot, Module32First, Module32Next, CloseHandle.
+   src/获取进程详细信息.vb makes: CreateToolhelp32Snapshot, Module32First, Module32Next, CloseHandle.
    A snapshot lists each file that /proc/<pid>/maps maps with execute permission, the
    process's own executable first, as Windows lists the .exe first. The README's test command
    builds it as stubs/libkernel32.so and links kernel32.dll.so to it, so that both names in the
